@@ -314,7 +314,7 @@ Public Class AsciiProtocol
             buffer.Append(InicioPaquete(16, Equipo))
 
             ' Zero means the count is derived from the data length, four hex digits per register.
-            If nroRegistros = 0 Then nroRegistros = Math.Round(datosHexaString.Length / 4 + 0.5, 0)
+            If nroRegistros = 0 Then nroRegistros = Math.Ceiling(datosHexaString.Length / 4)
 
             buffer.AppendFormat("{0}{1}", LongToHexStr(startAddress, 2), LongToHexStr(nroRegistros, 2))
             ' The byte count is half the number of hex digits, so datosHexaString must be plain
