@@ -65,7 +65,8 @@ Public Class AsciiProtocol
             MSB = "0"
         End If
 
-        LSB = Datos.Substring(ini + 1, 2).Trim
+        ' With a count of one the single byte is the pair at ini.
+        LSB = Datos.Substring(If(Cant > 1, ini + 1, ini - 1), 2).Trim
 
         Dim calculo As Integer = (CDbl("&h" & MSB) * 256) + CDbl("&h" & LSB)
 

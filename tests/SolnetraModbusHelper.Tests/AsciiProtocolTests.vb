@@ -55,6 +55,7 @@ Public Class AsciiProtocolTests
         Assert.Equal(-2S, AsciiProtocol.TraerValorInt("FEFF", 1, 2))
         Assert.Equal(-2S, AsciiProtocol.TraerValorLH("FEFF", 1, 2))
         Assert.Equal(-2S, AsciiProtocol.TraerValorHL("FFFE", 1, 2))
+        Assert.Equal(255S, AsciiProtocol.TraerValorHL("FFFE", 1, 1))
         ' Registers of a reply, high byte first, after ":", slave, function and byte count.
         Assert.Equal(100S, AsciiProtocol.TraerValorHL(Reply, 8, 2))
         Assert.Equal(101S, AsciiProtocol.TraerValorHL(Reply, 12, 2))
