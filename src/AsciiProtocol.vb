@@ -13,9 +13,7 @@ Public Class AsciiProtocol
         ' pair. Example "3412", ini=1, Cant=2 gives 4660 (0x1234).
         LSB = Datos.Substring(ini - 1, 2).Trim
 
-        Dim calculo As Integer = (CDbl("&h" & MSB) * 256) + CDbl("&h" & LSB)
-
-        Return calculo
+        Return (CDbl("&h" & MSB) * 256) + CDbl("&h" & LSB)
     End Function
 
     Public Shared Function TraerValorInt(ByVal Datos As String, ByVal ini As Integer, ByVal Cant As Integer) As Int16
@@ -267,7 +265,7 @@ Public Class AsciiProtocol
 
     Public Shared Function CalculateLRC(ByVal sMessage As String) As String
         Try
-            Dim i As Integer, nSuma As Integer, sHexa As String, nValorDecimal As Integer
+            Dim i As Integer, nSuma As Integer, sHexa As String
             nSuma = 0
             ' Input is hex digit pairs without ":". Example "0103000A0001": the sum is 0F,
             ' FF-0F=F0, plus 1 gives F1.
@@ -278,8 +276,7 @@ Public Class AsciiProtocol
             Next
             nSuma = &HFF - nSuma
             nSuma = (nSuma + 1) And &HFF
-            nValorDecimal = nSuma
-            Return LongToHexStr(nValorDecimal, 1)
+            Return LongToHexStr(nSuma, 1)
 
         Catch ex As Exception
             Throw ex
@@ -290,13 +287,10 @@ Public Class AsciiProtocol
 
         Dim CMD As New StringBuilder("")
         Try
-            Dim buff = CMD
-            buff.Append(InicioPaquete(func, Equipo))
+            CMD.Append(InicioPaquete(func, Equipo))
             ' Example: func 3, Equipo 1, Direccion 10, Puntos 1 gives ":0103000A0001F1" plus CR
             ' LF.
-            buff.AppendFormat("{0}{1}", LongToHexStr(Direccion, 2), LongToHexStr(Puntos, 2))
-            buff = Nothing
-
+            CMD.AppendFormat("{0}{1}", LongToHexStr(Direccion, 2), LongToHexStr(Puntos, 2))
 
             Return FinalPaquete(CMD.ToString())
         Catch ex As Exception
@@ -311,19 +305,17 @@ Public Class AsciiProtocol
         Dim nroBytesDatos As Integer
         Dim CMD As New StringBuilder("")
         Try
-            Dim buffer = CMD
-            buffer.Append(InicioPaquete(16, Equipo))
+            CMD.Append(InicioPaquete(16, Equipo))
 
             ' Zero means the count is derived from the data length, four hex digits per register.
             If nroRegistros = 0 Then nroRegistros = Math.Ceiling(datosHexaString.Length / 4)
 
-            buffer.AppendFormat("{0}{1}", LongToHexStr(startAddress, 2), LongToHexStr(nroRegistros, 2))
+            CMD.AppendFormat("{0}{1}", LongToHexStr(startAddress, 2), LongToHexStr(nroRegistros, 2))
             ' The byte count is half the number of hex digits, so datosHexaString must be plain
             ' hex of even length.
             nroBytesDatos = Convert.ToInt32(datosHexaString.Length / 2)
-            buffer.AppendFormat("{0}", LongToHexStr(nroBytesDatos, 1))
-            buffer.AppendFormat("{0}", datosHexaString)
-            buffer = Nothing
+            CMD.AppendFormat("{0}", LongToHexStr(nroBytesDatos, 1))
+            CMD.AppendFormat("{0}", datosHexaString)
 
             Return FinalPaquete(CMD.ToString())
 
@@ -398,7 +390,6 @@ Public Class AsciiProtocol
 
     Public Shared Function ResponseIsEcho(ByVal query As String, ByVal slaveResponse As String) As Boolean
         ' The whole frame, LRC and CR LF included, must match character for character.
-        Dim result As Boolean = query = slaveResponse
-        Return result
+        Return query = slaveResponse
     End Function
 End Class
