@@ -78,13 +78,13 @@ Public Class AsciiProtocol
     Public Shared Function TraerCaracteres(ByVal Datos As String, ByVal ini As Integer, ByVal Cant As Integer) As String
         Dim buffer As New System.Text.StringBuilder("")
         Dim i As Integer
-        Dim vlBytes As Integer
+        Dim codigo As Integer
         For i = ini - 1 To (Cant - 1) * 2 + ini - 1 Step 2
 
             ' Each pair is one character; values of 33 or below are written as a space.
             If CDbl("&h" & Datos.Substring(i, 2).Trim) > 33 Then
-                vlBytes = "&h" & Datos.Substring(i, 2)
-                buffer.Append(Convert.ToChar(vlBytes).ToString)
+                codigo = "&h" & Datos.Substring(i, 2)
+                buffer.Append(Convert.ToChar(codigo))
             Else
                 buffer.Append(" ")
             End If
@@ -197,17 +197,17 @@ Public Class AsciiProtocol
 
         Try
             Dim i, nCerosExtra As Int32, chrHex_l As String, nNibbles As Integer
-            Dim vlBytes_char As Char
-            Dim vlBytes_int As Integer
+            Dim caracter As Char
+            Dim codigo As Integer
 
             nNibbles = 2 * vlBytes
 
             chrHex_l = ""
             For i = 0 To vlLong.Length - 1
-                vlBytes_char = Convert.ToChar(vlLong.Substring(i, 1))
-                vlBytes_int = Convert.ToInt32(vlBytes_char)
+                caracter = Convert.ToChar(vlLong.Substring(i, 1))
+                codigo = Convert.ToInt32(caracter)
                 ' Codes below 10 hex give one digit, which shifts the pairs that follow.
-                chrHex_l = chrHex_l & vlBytes_int.ToString("X")
+                chrHex_l = chrHex_l & codigo.ToString("X")
             Next
 
             If nNibbles > 0 Then
@@ -363,11 +363,11 @@ Public Class AsciiProtocol
                     Dim content As String = Paquete.Substring(0, Paquete.Length - 4)
 
                     'calcular el checksum
-                    Dim crc As String = CalculateLRC(content.Substring(1, content.Length - 1))
+                    Dim lrc As String = CalculateLRC(content.Substring(1, content.Length - 1))
 
                     ' The LRC sits just before CR LF. Both sides are uppercase hex, so this
                     ' case-sensitive comparison relies on the device answering in uppercase.
-                    retorno = crc = Paquete.Substring((Paquete.Length - 4), 2)
+                    retorno = lrc = Paquete.Substring((Paquete.Length - 4), 2)
                     If retorno Then
 
                         ' The function code follows ":" and the two-digit address, e.g. "03" in
