@@ -343,7 +343,7 @@ Public Class AsciiProtocol
             ' The LRC covers everything after the first character, so paquete must begin with ":";
             ' the result is the frame plus two LRC digits plus CR LF.
             .AppendFormat("{0}{1}", paquete, CalculateLRC(paquete.Substring(1, paquete.Length - 1)))
-            .Append(Convert.ToChar(13).ToString & Convert.ToChar(10).ToString)
+            .Append(vbCrLf)
         End With
         Return buff.ToString()
     End Function
@@ -357,7 +357,7 @@ Public Class AsciiProtocol
             If Paquete.StartsWith(":") Then
 
                 'asegurarse que finaliza por cr/lf   
-                If Paquete.EndsWith(Convert.ToChar(13) & Convert.ToChar(10)) Then
+                If Paquete.EndsWith(vbCrLf) Then
 
                     'extraer cr/lf y checksum
                     Dim content As String = Paquete.Substring(0, Paquete.Length - 4)
