@@ -245,7 +245,7 @@ Public Class AsciiProtocol
                         chrHex_l = "0" & chrHex_l
                     Next
                 ElseIf nCerosExtra < 0 Then
-                    LongToHexChr(-1)
+                    LongToHexChr = -1
                 End If
             End If
 
